@@ -7,6 +7,7 @@ Public Class Logger
     ''' <summary>
     ''' This method logs entries into a log file with size cap of 10 MB, shouldLogCurrentTime would prefix current date and time with the entry
     ''' </summary>
+    <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.Synchronized)>
     Public Shared Sub LogActivity(ByVal logEntry As String, ByVal shouldLogCurrentTime As Boolean)
         If Not My.Settings.WriteLog Then Exit Sub
         Dim ActivityLog As IO.StreamWriter = Nothing

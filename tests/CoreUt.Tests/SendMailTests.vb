@@ -108,6 +108,9 @@ Public Class SendMailTests
         File.Delete(Path.Combine(dllFolder, "Activity.log"))
         Try
             Assert.True(Send("secret", ""))
+            'Sends at the same time share the log and still go through
+            Dim sends = Enumerable.Range(0, 8).Select(Function(i) Threading.Tasks.Task.Run(Function() Send("secret", ""))).ToArray()
+            Assert.All(sends, Sub(s) Assert.True(s.Result))
         Finally
             server.Stop()
         End Try
