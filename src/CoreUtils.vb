@@ -192,7 +192,7 @@ Public Class CoreUtils
     Private Sub SaveCoreUtAddress(ByVal urlToSave As String, ByVal attempCount As Integer)
         Try
             Logger.LogActivity("xxxxxx Entering SaveCoreUtAddress function xxxxxxxxx", True)
-            Dim fileWasUpInTheAir As Boolean = False
+            Dim fileNeedsSaving As Boolean = False
             Dim addressFilePath As String = IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location)
             Dim configurationFile As String = addressFilePath + "\CoreUtAddress.config"
             If Not File.Exists(configurationFile) Then
@@ -219,14 +219,14 @@ Public Class CoreUtils
                     End If
                     'Now just save the working url
                     configurationSettings.AppSettings.Settings.Item("CoreUtWSUrl").Value = urlToSave
-                    fileWasUpInTheAir = True
+                    fileNeedsSaving = True
                 End If
                 configurationSettings.AppSettings.Settings.Item("CoreUtWSUrl").Value = urlToSave
             Else
                 configurationSettings.AppSettings.Settings.Add("CoreUtWSUrl", urlToSave)
-                fileWasUpInTheAir = True
+                fileNeedsSaving = True
             End If
-            If fileWasUpInTheAir Then
+            If fileNeedsSaving Then
                 Logger.LogActivity("File needs Saving", False)
                 configurationSettings.Save(ConfigurationSaveMode.Minimal)
             Else
