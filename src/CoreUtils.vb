@@ -143,9 +143,9 @@ Public Class CoreUtils
     ''' <summary>
     ''' Returns the url of web service to be used to send the mail
     ''' </summary>
-    Private Function GetCoreUtAddress(ByVal attempCount As Integer) As String
+    Private Function GetCoreUtAddress(ByVal attemptCount As Integer) As String
         Try
-            Logger.LogActivity("Reading CoreUtAddress.config for attempt number:" & (attempCount + 1).ToString, False)
+            Logger.LogActivity("Reading CoreUtAddress.config for attempt number:" & (attemptCount + 1).ToString, False)
             Dim retVal As String = ""
             Dim addressFilePath As String = IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location)
             Dim configurationFile As String = addressFilePath + "\CoreUtAddress.config"
@@ -169,14 +169,14 @@ Public Class CoreUtils
             Dim exeMap As ExeConfigurationFileMap = New ExeConfigurationFileMap()
             exeMap.ExeConfigFilename = configurationFile
             Dim configurationSettings As Configuration = ConfigurationManager.OpenMappedExeConfiguration(exeMap, ConfigurationUserLevel.None)
-            If attempCount = 0 Then
+            If attemptCount = 0 Then
                 If configurationSettings.AppSettings.Settings.Item("CoreUtWSUrl") IsNot Nothing AndAlso Not String.IsNullOrEmpty(configurationSettings.AppSettings.Settings.Item("CoreUtWSUrl").Value) Then
                     Logger.LogActivity("Reading 'CoreUtWSUrl' key from config file", False)
                     retVal = configurationSettings.AppSettings.Settings.Item("CoreUtWSUrl").Value
                     Logger.LogActivity("CoreUtWSUrl=" & retVal, False)
                 End If
             Else
-                Dim confKey As String = String.Format("Url{0}", attempCount)
+                Dim confKey As String = String.Format("Url{0}", attemptCount)
                 If configurationSettings.AppSettings.Settings.Item(confKey) IsNot Nothing AndAlso Not String.IsNullOrEmpty(configurationSettings.AppSettings.Settings.Item(confKey).Value) Then
                     Logger.LogActivity("Reading '" & confKey & "' key from config file", False)
                     retVal = configurationSettings.AppSettings.Settings.Item(confKey).Value
@@ -189,7 +189,7 @@ Public Class CoreUtils
         End Try
     End Function
 
-    Private Sub SaveCoreUtAddress(ByVal urlToSave As String, ByVal attempCount As Integer)
+    Private Sub SaveCoreUtAddress(ByVal urlToSave As String, ByVal attemptCount As Integer)
         Try
             Logger.LogActivity("xxxxxx Entering SaveCoreUtAddress function xxxxxxxxx", True)
             Dim fileNeedsSaving As Boolean = False
@@ -208,9 +208,9 @@ Public Class CoreUtils
             Dim configurationSettings As Configuration = ConfigurationManager.OpenMappedExeConfiguration(exeMap, ConfigurationUserLevel.None)
             If configurationSettings.AppSettings.Settings.Item("CoreUtWSUrl") IsNot Nothing Then
                 If String.Compare(configurationSettings.AppSettings.Settings.Item("CoreUtWSUrl").Value, urlToSave, True) <> 0 Then
-                    'if attempCount > 0, before overwriting the old url, save it as fallback
-                    If attempCount > 0 Then
-                        Dim confKey As String = String.Format("Url{0}", attempCount)
+                    'if attemptCount > 0, before overwriting the old url, save it as fallback
+                    If attemptCount > 0 Then
+                        Dim confKey As String = String.Format("Url{0}", attemptCount)
                         If configurationSettings.AppSettings.Settings.Item(confKey) IsNot Nothing Then
                             configurationSettings.AppSettings.Settings.Item(confKey).Value = configurationSettings.AppSettings.Settings.Item("CoreUtWSUrl").Value
                         Else
